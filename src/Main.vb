@@ -3,6 +3,20 @@ Module Main
   Public Const sAppTitle As String = "selnoTor TAPI-Status"
 
   <STAThread()> _
+  Public Sub Main()
+    UtStr_Main()
+  End Sub
+
+  ''' <summary>
+  ''' No argument: status window; the client's pipe-separated argument: client; any other
+  ''' argument (e.g. "service"): the TAPI service.
+  ''' </summary>
+  Public Sub SetMode(ByVal frm As frmMain, ByVal sArgs() As String)
+    If sArgs.Length < 2 Then Exit Sub
+    frm.bIsClient = sArgs(1).Contains("|")
+    frm.bIsService = Not frm.bIsClient
+  End Sub
+
   Public Sub UtStr_Main()
 
     System.Windows.Forms.Application.EnableVisualStyles()
@@ -11,6 +25,7 @@ Module Main
     If cDefaultFunctions.CloseProcess("norviTix.exe", True) = True Then End
 
     Dim frmMain As New selnoTor.TAPI_Status.frmMain
+    SetMode(frmMain, Environment.GetCommandLineArgs())
 
     frmMain.ShowDialog()
     frmMain.Dispose()

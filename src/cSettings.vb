@@ -76,25 +76,55 @@ Public Class cSettings
     Public Shared bError As Boolean
 
 
-    <DllImport("shfolder", EntryPoint:="SHGetFolderPathA", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)>
     Private Shared Function SHGetFolderPath(
             hWndOwner As Integer, Folder As Integer, hToken As Integer, Flags As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef strPath As String
     ) As Long
         'Rückgabewerte: SHGFP_TYPE_DEFAULT oder SHGFP_TYPE_CURRENT
+        ' Managed body: the CSIDL numbers are those of Environment.SpecialFolder.
+        Dim sFolder As String = Environment.GetFolderPath(CType(Folder And Not CSIDL_FLAG_MASK, Environment.SpecialFolder))
+        If sFolder = "" Then Return E_INVALIDARG
+        If (Folder And CSIDL_FLAG_CREATE) <> 0 Then IO.Directory.CreateDirectory(sFolder)
+        If (Folder And CSIDL_FLAG_DONT_VERIFY) = 0 And Not IO.Directory.Exists(sFolder) Then Return E_INVALIDARG
+        strPath = sFolder & vbNullChar
+        Return S_OK
     End Function
 
 
 #Region "IniFile Methoden"
-    <DllImport("kernel32", EntryPoint:="WritePrivateProfileString", CharSet:=CharSet.Auto, SetLastError:=True)>
     Private Shared Function WritePrivateProfileString(
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpAppName As String,
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpKeyName As String,
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpString As String,
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFileName As String
     ) As Integer
+        ' Managed body: sets the key in its section (names case-insensitive), adding the file,
+        ' the section or the key when missing. Returns 1 on success.
+        Dim oLines As New List(Of String)
+        If IO.File.Exists(lpFileName) Then oLines.AddRange(IO.File.ReadAllLines(lpFileName))
+        Dim iSection As Integer = FindIniSection(oLines, lpAppName)
+        If iSection = -1 Then
+            oLines.Add("[" & lpAppName & "]")
+            oLines.Add(lpKeyName & "=" & lpString)
+        Else
+            Dim iKey As Integer = FindIniKey(oLines, iSection, lpKeyName)
+            If iKey > -1 Then
+                oLines(iKey) = lpKeyName & "=" & lpString
+            Else
+                Dim iInsert As Integer = iSection + 1
+                Do While iInsert < oLines.Count AndAlso Not oLines(iInsert).Trim.StartsWith("[")
+                    iInsert += 1
+                Loop
+                oLines.Insert(iInsert, lpKeyName & "=" & lpString)
+            End If
+        End If
+        Try
+            IO.File.WriteAllLines(lpFileName, oLines)
+            Return 1
+        Catch
+            Return 0
+        End Try
     End Function
 
-    <DllImport("kernel32", EntryPoint:="GetPrivateProfileString", CharSet:=CharSet.Auto, SetLastError:=True)>
     Private Shared Function GetPrivateProfileString(
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpAppName As String,
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpKeyName As String,
@@ -103,6 +133,34 @@ Public Class cSettings
         ByVal nSize As Integer,
         <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpFileName As String
     ) As Integer
+        ' Managed body: copies the value of the key (or the default) into the buffer, at most
+        ' nSize - 1 characters, and returns the number copied.
+        Dim sValue As String = lpDefault
+        If IO.File.Exists(lpFileName) Then
+            Dim oLines As New List(Of String)(IO.File.ReadAllLines(lpFileName))
+            Dim iKey As Integer = FindIniKey(oLines, FindIniSection(oLines, lpAppName), lpKeyName)
+            If iKey > -1 Then sValue = oLines(iKey).Substring(oLines(iKey).IndexOf("=") + 1).Trim
+        End If
+        If sValue.Length > nSize - 1 Then sValue = sValue.Substring(0, nSize - 1)
+        lpReturnedString = sValue & lpReturnedString.Substring(Math.Min(sValue.Length, lpReturnedString.Length))
+        Return sValue.Length
+    End Function
+
+    Private Shared Function FindIniSection(oLines As List(Of String), sSection As String) As Integer
+        For i As Integer = 0 To oLines.Count - 1
+            If String.Equals(oLines(i).Trim, "[" & sSection & "]", StringComparison.OrdinalIgnoreCase) Then Return i
+        Next
+        Return -1
+    End Function
+
+    Private Shared Function FindIniKey(oLines As List(Of String), iSection As Integer, sKey As String) As Integer
+        If iSection = -1 Then Return -1
+        For i As Integer = iSection + 1 To oLines.Count - 1
+            Dim sLine As String = oLines(i).Trim
+            If sLine.StartsWith("[") Then Exit For
+            If sLine.IndexOf("=") > 0 AndAlso String.Equals(sLine.Substring(0, sLine.IndexOf("=")).Trim, sKey, StringComparison.OrdinalIgnoreCase) Then Return i
+        Next
+        Return -1
     End Function
 
     ''' <summary>

@@ -9,10 +9,6 @@ Partial Public Class frmMain
 
 #Region "Windows API - Window Sichtbarkeit"
 
-    ''' <summary>
-    ''' Used to show the call monitor without activating it.
-    ''' </summary>
-    Public Declare Auto Function ShowWindow Lib "user32.dll" (ByVal hwnd As IntPtr, ByVal nCmdShow As Integer) As Boolean
 
 #End Region
 

@@ -6,7 +6,6 @@ Partial Public Class frmMain
 
     'URL, Benutzer, Passwort
 
-    Private Const WM_SETTEXT As Integer = &HC
 
     Private d As Integer
 

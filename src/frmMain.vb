@@ -94,30 +94,53 @@ Partial Public Class frmMain
     Private WithEvents tmrCheckServiceInitCompleted As New System.Windows.Forms.Timer
 
     'API Fensterversteckung
-    Public Declare Auto Function ShowWindow Lib "user32.dll" (ByVal hwnd As IntPtr, ByVal nCmdShow As Int32) As Boolean
+    Public Function ShowWindow(ByVal hwnd As IntPtr, ByVal nCmdShow As Int32) As Boolean
+        ' Managed body: SW_HIDE hides the window, any other value shows it.
+        Dim oForm As Form = TryCast(Control.FromHandle(hwnd), Form)
+        If oForm Is Nothing Then Return False
+        Dim bWasVisible As Boolean = oForm.Visible
+        oForm.Visible = (nCmdShow <> SW_HIDE)
+        Return bWasVisible
+    End Function
     Private Const SW_HIDE As Integer = 0
 
     '‘' API Mouse Message
-    Public Declare  Function GetCursorPos Lib "user32.dll" (ByRef lpPoint As POINT) As Boolean
+    Public Function GetCursorPos(ByRef lpPoint As POINT) As Boolean
+        lpPoint = New POINT(Cursor.Position.X, Cursor.Position.Y)
+        Return True
+    End Function
 
-    ''' <summary>
-    ''' The layout must match the Win32 POINT: two 32-bit integers, X first, then Y. GetCursorPos
-    ''' fills the fields by position, so reordering or widening them corrupts the result.
-    ''' </summary>
-    Public  Structure POINT
-        Public X As Integer
-        Public Y As Integer
-    End Structure
 
 
     '‘' API Move Message
-    Public Declare Auto Function MoveWindow Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Boolean) As Boolean
+    Public Function MoveWindow(ByVal hWnd As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Boolean) As Boolean
+        Dim oControl As Control = Control.FromHandle(hWnd)
+        If oControl Is Nothing Then Return False
+        oControl.Bounds = New Rectangle(X, Y, nWidth, nHeight)
+        If bRepaint Then oControl.Refresh()
+        Return True
+    End Function
     ''' <summary>
     ''' This is an nCmdShow value for ShowWindow, like SW_HIDE above. MoveWindow takes no show flag.
     ''' </summary>
     Private Const SW_SHOWNORMAL As Integer = 1
     'Structure
-    Private Declare Sub mouse_event Lib "user32" (ByVal dwFlags As Integer, ByVal dX As Integer, ByVal dY As Integer, ByVal dwData As Integer, ByVal dwExtraInfo As Integer)
+    Private Sub mouse_event(ByVal dwFlags As Integer, ByVal dX As Integer, ByVal dY As Integer, ByVal dwData As Integer, ByVal dwExtraInfo As Integer)
+        ' Managed body: a left button press activates the topmost open form under the cursor, as
+        ' a click there would.
+        If (dwFlags And MouseFlag.LEFTDOWN) = 0 Then Exit Sub
+        For iForm As Integer = Application.OpenForms.Count - 1 To 0 Step -1
+            If Application.OpenForms(iForm).Visible AndAlso Application.OpenForms(iForm).Bounds.Contains(Cursor.Position) Then
+                Application.OpenForms(iForm).Activate()
+                Exit For
+            End If
+        Next
+    End Sub
+
+    Private Enum MouseFlag
+        LEFTDOWN = &H2
+        LEFTUP = &H4
+    End Enum
     ''' <summary>
     ''' A click is a LEFTDOWN followed by a LEFTUP. Sending only the down flag leaves the button
     ''' logically held.
@@ -200,6 +223,12 @@ Partial Public Class frmMain
 
     'Serviceart
     Public bIsService As Boolean
+    ' "Message box is open" flags of CloseApplication (i) and cmInfo_Click (f); j: a line came
+    ' in since the connection was last seen lost (Listen).
+    Private i, f, j As Boolean
+    Private bVisible As Boolean
+    Private bAppClosed As Boolean
+    Private iLogTextLength As Integer
     Public iTAPI_Mode As Integer
     Public bTAPI_ShutdownBeforeInit As Boolean
     Public bTAPI_RegisterLines As Boolean
