@@ -45,6 +45,33 @@ Public Class cTAPI
     Private WithEvents oTAPI As TAPIClass
     Private oAddress(400) As ITAddress
     Private oLine(400) As cTAPI_Line
+    ''' <summary>
+    ''' The service's instance: it sends its lines again to a status window that connects after
+    ''' the init (cStatusServer raises LineInfoCompleted and ServiceInitCompleted then).
+    ''' </summary>
+    Private Shared oServiceTAPI As cTAPI
+
+    Shared Sub New()
+        AddHandler cStatusServer.LineInfoCompleted, AddressOf SendLineInfos
+        AddHandler cStatusServer.ServiceInitCompleted, AddressOf SendLinesRegistered
+    End Sub
+
+    Private Shared Sub SendLineInfos()
+        If oServiceTAPI Is Nothing Then Exit Sub
+        For i As Integer = 0 To oServiceTAPI.TAPI_Lines.GetLength(0) - 1
+            If cDefaultFunctions.ConvertToString(oServiceTAPI.TAPI_Lines(i, 0)) <> "" Then cStatusServer.SendLineInfo(i, oServiceTAPI.TAPI_Lines(i, 0), oServiceTAPI.TAPI_Lines(i, 1))
+        Next
+    End Sub
+
+    Private Shared Sub SendLinesRegistered()
+        If oServiceTAPI Is Nothing Then Exit Sub
+        Dim iCount As Integer = 0
+        For Each oRegistered As cTAPI_Line In oServiceTAPI.oLine
+            If oRegistered Is Nothing Then Continue For
+            iCount += 1
+            cStatusServer.SendLineRegistered(iCount, iMaxLengthInternalCallNumber, oRegistered.TL_Name, oRegistered.TL_InternalCallNumber, oRegistered.StaffName, oRegistered.TL_RegisteredEvent)
+        Next
+    End Sub
 
     Public Shared Function GetCurrentDateTime() As String
         Return Now.ToString("dd.MM.yyyy HH:mm:ss")
@@ -163,6 +190,7 @@ Public Class cTAPI
             RaiseEvent Client_TAPI_Line_Registered(bClientRegistered)
         Else
             If oTAPI.Addresses.Count > 0 Then cStatusServer.sProviderInfo = oTAPI.Addresses(0).ServiceProviderName
+            oServiceTAPI = Me
             cStatusServer.bServiceInitCompleted = True
         End If
     End Sub

@@ -68,7 +68,7 @@ Module RestService
 
     Private Sub Store(ByVal sPath As String, ByVal sForm As String)
         SyncLock sPostsFile
-            File.AppendAllText(sPostsFile, sPath & "|" & Web.HttpUtility.UrlDecode(sForm) & Environment.NewLine)
+            File.AppendAllText(sPostsFile, sPath & "|" & Net.WebUtility.UrlDecode(sForm) & Environment.NewLine)
         End SyncLock
         Console.WriteLine(sPath & "|" & sForm)
     End Sub
