@@ -9,12 +9,13 @@ Module Main
 
   ''' <summary>
   ''' No argument: status window; the client's pipe-separated argument: client; any other
-  ''' argument (e.g. "service"): the TAPI service.
+  ''' argument (e.g. "service"): the TAPI service. The client also sets bIsService, since StartUp
+  ''' treats every instance without it as the status window.
   ''' </summary>
   Public Sub SetMode(ByVal frm As frmMain, ByVal sArgs() As String)
     If sArgs.Length < 2 Then Exit Sub
     frm.bIsClient = sArgs(1).Contains("|")
-    frm.bIsService = Not frm.bIsClient
+    frm.bIsService = True
   End Sub
 
   Public Sub UtStr_Main()

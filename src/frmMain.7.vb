@@ -317,9 +317,14 @@ Partial Public Class frmMain
             If Not niMain.ContextMenuStrip Is Nothing Then
                 If e.Button = Windows.Forms.MouseButtons.Left Then
                     ' Left click opens the same menu as right click, through NotifyIcon's
-                    ' non-public ShowContextMenu method.
+                    ' non-public ShowContextMenu method; Mono's NotifyIcon has none, so the menu
+                    ' opens at the cursor there.
                     Dim methodInfo As Reflection.MethodInfo = GetType(NotifyIcon).GetMethod("ShowContextMenu", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                    methodInfo.Invoke(niMain, Nothing)
+                    If methodInfo Is Nothing Then
+                        niMain.ContextMenuStrip.Show(Cursor.Position)
+                    Else
+                        methodInfo.Invoke(niMain, Nothing)
+                    End If
                 End If
             End If
         End If
