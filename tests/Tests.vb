@@ -30,6 +30,7 @@ Module Tests
             Run("REST_ConnectFillsStaff", AddressOf REST_ConnectFillsStaff)
             Run("SettingsSaveReadByClient", AddressOf SettingsSaveReadByClient)
             Run("CallMonitorShowsCall", AddressOf CallMonitorShowsCall)
+            Run("ClientSettingsReinitAndCallMonitor", AddressOf ClientSettingsReinitAndCallMonitor)
             ServiceTests.RunAll()
         Finally
             oRest.Kill()
@@ -261,6 +262,57 @@ Module Tests
         cSettings.sINI_File = cSettings.GetAppDataPath() & "TAPI.ini"
         Equal(frmCM.Left & "|" & frmCM.Top, cSettings.GetIniItem("CallMonitor_Location", "Client"), "position stored")
         frm.Dispose()
+    End Sub
+
+    Private Sub WaitFor(ByVal oDone As Func(Of Boolean))
+        For i As Integer = 1 To 100
+            If oDone() Then Exit Sub
+            Application.DoEvents()
+            Thread.Sleep(100)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The client's Init, the first-use settings dialog choosing another extension, the re-init
+    ''' it starts, and a call on the new extension in the call monitor. Uses the stand-in lines of
+    ''' TAPI_LinesFilterDuplicatesRegisterDial.
+    ''' </summary>
+    Private Sub ClientSettingsReinitAndCallMonitor()
+        cTAPI.sTAPI_LineStartsWith = "LINE"
+        cTAPI.bIsClient = True
+        cTAPI.sInitInternalCallNumber = "201"
+        Dim frm As New frmMain
+        frm.bIsClient = True
+        frm.bIsService = True
+        SetFld(frm, "sURL", "http://127.0.0.1:9390/")
+        Dim hWindow As IntPtr = frm.Handle
+        CType(Fld(frm, "cmAnrufmonitor"), ToolStripMenuItem).Checked = True
+        CallPriv(frm, "Init")
+        Equal("REGISTERED", Fld(frm, "oTAPI").TAPI_Lines(0, 2), "own extension registered")
+
+        Dim oTimer As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler oTimer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms
+                                        If TypeOf f Is frmSettings Then
+                                            oTimer.Stop()
+                                            CType(Fld(f, "cboInternalNumber"), ComboBox).SelectedItem = "202"
+                                            CType(Fld(f, "butSave"), Button).PerformClick()
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        oTimer.Start()
+        CallPriv(frm, "OpenSettings", True)
+        Equal("202", cTAPI.sInitInternalCallNumber, "new extension")
+        WaitFor(Function() Not CType(Fld(frm, "thInitMain"), Thread).IsAlive)
+        Dim oTAPI As Object = Fld(frm, "oTAPI")
+        Equal("REGISTERED", oTAPI.TAPI_Lines(1, 2), "new extension registered")
+
+        oTAPI.Dial("202", "0307")
+        WaitFor(Function() Fld(frm, "frmCM") IsNot Nothing AndAlso CStr(Fld(frm, "frmCM").lblCallNumber_Text).Contains("0307"))
+        Equal("0307", CStr(Fld(frm, "frmCM")?.lblCallNumber_Text).Trim, "call monitor number")
+        oTAPI.ShutDownTAPI(False)
+        cTAPI.bIsClient = False
     End Sub
 
 End Module
