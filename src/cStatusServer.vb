@@ -401,12 +401,15 @@ Public Class cStatusServer
                 Try
                     Dim sVersion As String = ""
                     Try
-                        ' Uses the first process with this name and sends "major.minor" of its
+                        ' With a process of this name running, sends "major.minor" of the
                         ' product version; for example, product version 2.5.1 gives "2.5". With no
                         ' such process, or if reading it fails, the reply is "SERVICE_VERSION|".
                         Dim processCollection() As Process = Process.GetProcessesByName("selnoTor_TAPI")
                         If processCollection.Length > 0 Then
-                            sVersion = CStr(processCollection(0).MainModule.FileVersionInfo.ProductMajorPart) & "." & CStr(processCollection(0).MainModule.FileVersionInfo.ProductMinorPart)
+                            ' Under Mono MainModule is the runtime, so the version comes from the
+                            ' program's own file, which every such process runs.
+                            Dim oFileVersion As FileVersionInfo = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location)
+                            sVersion = CStr(oFileVersion.ProductMajorPart) & "." & CStr(oFileVersion.ProductMinorPart)
                         End If
                     Catch
                     End Try

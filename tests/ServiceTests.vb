@@ -57,6 +57,9 @@ Module ServiceTests
         Equal("LINE_INFO|0|Line 201 Anna Berger|201", oSeen.FirstOrDefault(Function(s) s.StartsWith("LINE_INFO")), "first line")
         Equal(3, oSeen.Where(Function(s) s.StartsWith("LINE_INFO")).Count, "lines")
         Equal("LINE_REGISTERED|3|3|Line 203 Clara Wolf|203|Clara Wolf|1", oSeen.LastOrDefault(Function(s) s.StartsWith("LINE_REGISTERED")), "last registered line")
+        oStatusWriter.WriteLine("GET_SERVICE_VERSION") : oStatusWriter.Flush()
+        Dim oVersion As Version = GetType(selnoTor.TAPI_Status.frmMain).Assembly.GetName().Version
+        Equal("SERVICE_VERSION|" & oVersion.Major & "." & oVersion.Minor, oStatus.ReadLine(), "service version")
     End Sub
 
     Private Sub DialerChecksTokenAndUnit()
