@@ -31,6 +31,7 @@ Module Tests
             Run("SettingsSaveReadByClient", AddressOf SettingsSaveReadByClient)
             Run("CallMonitorShowsCall", AddressOf CallMonitorShowsCall)
             Run("ClientSettingsReinitAndCallMonitor", AddressOf ClientSettingsReinitAndCallMonitor)
+            Run("TrayLeftClickOpensMenu", AddressOf TrayLeftClickOpensMenu)
             ServiceTests.RunAll()
         Finally
             oRest.Kill()
@@ -264,6 +265,17 @@ Module Tests
         frm.Dispose()
     End Sub
 
+    Private Sub TrayLeftClickOpensMenu()
+        Dim frm As New frmMain
+        Dim niMain As NotifyIcon = Fld(frm, "niMain")
+        Dim cm As ContextMenuStrip = Fld(frm, "cm")
+        niMain.ContextMenuStrip = cm
+        CallPriv(frm, "niMain_MouseClick", niMain, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Equal(True, cm.Visible, "menu open")
+        cm.Close()
+        frm.Dispose()
+    End Sub
+
     Private Sub WaitFor(ByVal oDone As Func(Of Boolean))
         For i As Integer = 1 To 100
             If oDone() Then Exit Sub
@@ -313,6 +325,8 @@ Module Tests
         Equal("0307", CStr(Fld(frm, "frmCM")?.lblCallNumber_Text).Trim, "call monitor number")
         oTAPI.ShutDownTAPI(False)
         cTAPI.bIsClient = False
+        CType(Fld(frm, "niMain"), NotifyIcon).Visible = False
+        frm.Dispose()
     End Sub
 
 End Module
