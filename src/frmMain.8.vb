@@ -638,8 +638,9 @@ Partial Public Class frmMain
   Private Sub RestartClient()
 
     ' Needs at least one command-line argument. The marker is stripped before it is appended, so
-    ' it appears exactly once.
-    Process.Start(System.Windows.Forms.Application.StartupPath & "\telephony.exe", Environment.GetCommandLineArgs()(1).Replace("|RESTART_CLIENT", "") & "|RESTART_CLIENT")
+    ' it appears exactly once. The separator is the platform's: under Mono a "\" in the program's
+    ' path hides its .config file from the runtime.
+    Process.Start(System.Windows.Forms.Application.StartupPath & IO.Path.DirectorySeparatorChar & "telephony.exe", Environment.GetCommandLineArgs()(1).Replace("|RESTART_CLIENT", "") & "|RESTART_CLIENT")
 
   End Sub
 
