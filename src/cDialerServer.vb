@@ -6,7 +6,6 @@ Public Class cDialerServer
     Private Shared stream() As NetworkStream
     Private Shared streamr() As StreamReader
     Private Shared server As TcpListener
-    Private Shared bClientAccepted() As Boolean
     Private Shared thMainFunction As Threading.Thread
     Private Shared iStreamRW_Index As Integer
     Private Shared sDialer_Port As String = ""
@@ -89,7 +88,6 @@ Public Class cDialerServer
         Do While True
             Try
                 iStreamRW_Index = iStreamRW_Index + 1
-                ReDim Preserve bClientAccepted(iStreamRW_Index)
                 ReDim Preserve client(iStreamRW_Index)
                 ReDim Preserve stream(iStreamRW_Index)
                 ReDim Preserve streamr(iStreamRW_Index)

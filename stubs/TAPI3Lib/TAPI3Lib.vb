@@ -19,7 +19,6 @@ Namespace TAPI3Lib
     End Enum
 
     Public Enum CALL_STATE
-        CS_IDLE = 0
         CS_INPROGRESS = 1
         CS_CONNECTED = 2
         CS_DISCONNECTED = 3
@@ -29,15 +28,6 @@ Namespace TAPI3Lib
     Public Enum CALLINFO_STRING
         CIS_CALLERIDNUMBER = 1
         CIS_CALLEDIDNUMBER = 3
-    End Enum
-
-    Public Enum CALLINFO_LONG
-        CIL_ORIGIN = 8
-    End Enum
-
-    Public Enum CALL_ORIGIN
-        CO_OUTBOUND = 1
-        CO_INBOUND = 2
     End Enum
 
     Public Class TAPIClass
@@ -97,7 +87,6 @@ Namespace TAPI3Lib
         Private Shared oRunning As New List(Of TAPIClass)
 
         Friend Shared Sub RaiseCallState(ByVal oCall As ITCallInfo, ByVal eState As CALL_STATE)
-            oCall.CallState = eState
             Dim oOwner As TAPIClass = oCall.Address.Owner
             SyncLock oRunning
                 If Not oRunning.Contains(oOwner) Then Exit Sub
@@ -136,19 +125,16 @@ Namespace TAPI3Lib
 
         Public Function CreateCall(ByVal sDestAddress As String) As ITCallInfo
             If Owner Is Nothing OrElse Not Owner.Addresses.Contains(Me) Then Throw New InvalidOperationException("Line is not open.")
-            Return New ITCallInfo(Me, CALL_ORIGIN.CO_OUTBOUND, DialableAddress, sDestAddress)
+            Return New ITCallInfo(Me, DialableAddress, sDestAddress)
         End Function
     End Class
 
     Public Class ITCallInfo
         Public ReadOnly Address As ITAddress
-        Public CallState As CALL_STATE = CALL_STATE.CS_IDLE
-        Private ReadOnly eOrigin As CALL_ORIGIN
         Private ReadOnly sCaller, sCalled As String
 
-        Friend Sub New(ByVal oAddress As ITAddress, ByVal eCallOrigin As CALL_ORIGIN, ByVal sCallerNumber As String, ByVal sCalledNumber As String)
+        Friend Sub New(ByVal oAddress As ITAddress, ByVal sCallerNumber As String, ByVal sCalledNumber As String)
             Address = oAddress
-            eOrigin = eCallOrigin
             sCaller = sCallerNumber
             sCalled = sCalledNumber
         End Sub
@@ -160,12 +146,6 @@ Namespace TAPI3Lib
             End Get
         End Property
 
-        Public ReadOnly Property CallInfoLong(ByVal eInfo As CALLINFO_LONG) As Integer
-            Get
-                Return eOrigin
-            End Get
-        End Property
-
         ''' <summary>
         ''' Places the call: in progress at once, then connected and disconnected on a worker
         ''' thread. A called number that is another line of the lines file is offered there too.
@@ -174,7 +154,7 @@ Namespace TAPI3Lib
             If sCalled = "" Then Throw New ArgumentException("No number to dial.")
             Dim oTarget As ITAddress = Address.Owner.FindAddress(sCalled)
             Dim oIncoming As ITCallInfo = Nothing
-            If oTarget IsNot Nothing AndAlso oTarget IsNot Address Then oIncoming = New ITCallInfo(oTarget, CALL_ORIGIN.CO_INBOUND, sCaller, sCalled)
+            If oTarget IsNot Nothing AndAlso oTarget IsNot Address Then oIncoming = New ITCallInfo(oTarget, sCaller, sCalled)
             Dim th As New Thread(Sub()
                                      TAPIClass.RaiseCallState(Me, CALL_STATE.CS_INPROGRESS)
                                      If oIncoming IsNot Nothing Then TAPIClass.RaiseCallState(oIncoming, CALL_STATE.CS_OFFERING)
