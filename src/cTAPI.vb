@@ -50,6 +50,12 @@ Public Class cTAPI
     ''' the init (cStatusServer raises LineInfoCompleted and ServiceInitCompleted then).
     ''' </summary>
     Private Shared oServiceTAPI As cTAPI
+    ''' <summary>
+    ''' The window's thread, on which StartUp first touches cTAPI. The client's handlers of
+    ''' Client_TAPI_Line_Registered wait for the init thread and open the settings dialog, so
+    ''' they run there, after InitTAPI has returned.
+    ''' </summary>
+    Private Shared oWindowContext As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
 
     Shared Sub New()
         AddHandler cStatusServer.LineInfoCompleted, AddressOf SendLineInfos
@@ -70,6 +76,24 @@ Public Class cTAPI
             If oRegistered Is Nothing Then Continue For
             iCount += 1
             cStatusServer.SendLineRegistered(iCount, iMaxLengthInternalCallNumber, oRegistered.TL_Name, oRegistered.TL_InternalCallNumber, oRegistered.StaffName, oRegistered.TL_RegisteredEvent)
+        Next
+    End Sub
+
+    Private Shared Sub OnWindowThread(ByVal oAction As Action)
+        If oWindowContext Is Nothing Then oAction() Else oWindowContext.Post(Sub(o) oAction(), Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' Replaces the client by a restarted one: the connector port is released for it, it is
+    ''' started, and this client ends as a quit ends it, without asking (CloseApplication asks
+    ''' nothing while the window title is the check character).
+    ''' </summary>
+    Private Sub RestartAndEndClient()
+        cConnectorServer.StopServer()
+        RaiseEvent RestartClient()
+        For Each frm As frmMain In Application.OpenForms.OfType(Of frmMain)().ToList()
+            frm.Text = cDefaultFunctions.sWindowsTextCharToCheck
+            frm.CloseApplication()
         Next
     End Sub
 
@@ -187,7 +211,7 @@ Public Class cTAPI
         Next
         oTAPI.RegisterCallNotifications()
         If bIsClient Then
-            RaiseEvent Client_TAPI_Line_Registered(bClientRegistered)
+            OnWindowThread(Sub() RaiseEvent Client_TAPI_Line_Registered(bClientRegistered))
         Else
             If oTAPI.Addresses.Count > 0 Then cStatusServer.sProviderInfo = oTAPI.Addresses(0).ServiceProviderName
             oServiceTAPI = Me
@@ -222,7 +246,7 @@ Public Class cTAPI
     Private Sub oTAPI_Event(ByVal TapiEvent As TAPI_EVENT, ByVal pEvent As Object) Handles oTAPI.Event
         If bOnClose Then Exit Sub
         If TapiEvent = TAPI_EVENT.TE_TAPIOBJECT Then
-            If bIsClient Then RaiseEvent RestartClient()
+            If bIsClient Then OnWindowThread(AddressOf RestartAndEndClient)
             Exit Sub
         End If
         Dim oEvent As ITCallStateEvent = pEvent

@@ -180,6 +180,8 @@ Partial Public Class frmMain
         Me.Refresh()
 
         ' TAPI initialisieren
+        ' A client that keeps its instance keeps its handlers too; they are added once per instance.
+        Dim bNewInstance As Boolean = oTAPI Is Nothing
         If bIsClient Then
             ' The client creates a new instance only when none exists or a reinit is needed. The
             ' flag is cleared here so it takes effect only once.
@@ -197,8 +199,10 @@ Partial Public Class frmMain
         If bIsClient Then
             oTAPI.sInternalCallNumber_CurrentUser = sInternalCallNumber_CurrentUser
         End If
-        AddHandler oTAPI.UpdateLog, AddressOf Me.UpdateLog
-        AddHandler oTAPI.DialError, AddressOf Me.DialError
+        If bNewInstance Then
+            AddHandler oTAPI.UpdateLog, AddressOf Me.UpdateLog
+            AddHandler oTAPI.DialError, AddressOf Me.DialError
+        End If
 
         If bIsGUI = False Then
             ' Client-Service
@@ -245,14 +249,18 @@ Partial Public Class frmMain
                     Me.Invoke(New Action(AddressOf VisibleNotifyIcon))
                 End If
 
-                AddHandler oTAPI.Client_TAPI_Line_Registered, AddressOf Client_TAPI_Line_Registered
-                AddHandler oTAPI.RestartClient, AddressOf RestartClient
+                If bNewInstance Then
+                    AddHandler oTAPI.Client_TAPI_Line_Registered, AddressOf Client_TAPI_Line_Registered
+                    AddHandler oTAPI.RestartClient, AddressOf RestartClient
+                End If
             End If
 
-            AddHandler oTAPI.CallConnected, AddressOf CallConnected
-            AddHandler oTAPI.CallDisconnected, AddressOf CallDisconnected
-            AddHandler oTAPI.CallOutgoing, AddressOf CallOutgoing
-            AddHandler oTAPI.CallIncoming, AddressOf CallIncoming
+            If bNewInstance Then
+                AddHandler oTAPI.CallConnected, AddressOf CallConnected
+                AddHandler oTAPI.CallDisconnected, AddressOf CallDisconnected
+                AddHandler oTAPI.CallOutgoing, AddressOf CallOutgoing
+                AddHandler oTAPI.CallIncoming, AddressOf CallIncoming
+            End If
 
             ' Start() without an argument passes Nothing. CBool(Nothing) is False, so this second
             ' run does not fetch the lines again.

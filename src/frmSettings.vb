@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The client's settings dialog: own extension, TAPI mode and the two register options. Save
 ''' writes them to TAPI.ini where ReadSettings_Client reads them and sets bSaved; Cancel, or a save
-''' without a change, leaves bSaved False.
+''' without a change, leaves bSaved False. On first use a save stores what the dialog shows.
 ''' </summary>
 Public Class frmSettings
     Inherits System.Windows.Forms.Form
@@ -147,7 +147,7 @@ Public Class frmSettings
         If sNewNumber = "" Then sNewNumber = sInternalCallNumber
         Dim iNewMode As Integer = If(cboTAPI_Mode.SelectedIndex < 0, iTAPI_Mode, cboTAPI_Mode.SelectedIndex + 1)
 
-        If sNewNumber <> sInternalCallNumber Or iNewMode <> iTAPI_Mode Or chkRegisterLines.Checked <> bTAPI_RegisterLines Or chkRegisterAllLines.Checked <> bTAPI_RegisterAllLines Then
+        If bFirstUse Or sNewNumber <> sInternalCallNumber Or iNewMode <> iTAPI_Mode Or chkRegisterLines.Checked <> bTAPI_RegisterLines Or chkRegisterAllLines.Checked <> bTAPI_RegisterAllLines Then
             sInternalCallNumber = sNewNumber
             iTAPI_Mode = iNewMode
             bTAPI_RegisterLines = chkRegisterLines.Checked

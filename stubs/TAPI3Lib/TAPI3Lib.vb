@@ -4,6 +4,7 @@
 ' TAPI_STUB_LINES, else from "TAPI_Lines.txt" beside the program. A call made with Connect runs
 ' through its states on a worker thread (in progress, connected after TAPI_STUB_CONNECT_MS,
 ' disconnected after TAPI_STUB_CALL_MS); a call to another line of the file also rings that line.
+' A change of the lines file is reported once, as TAPI's reinit event, 300 ms after its last write.
 Imports System.IO
 Imports System.Threading
 
@@ -35,6 +36,7 @@ Namespace TAPI3Lib
 
         Private oAddresses As New List(Of ITAddress)
         Private oWatcher As FileSystemWatcher
+        Private oReinit As Timer
 
         Public Shared Function LinesFile() As String
             Dim sFile As String = Environment.GetEnvironmentVariable("TAPI_STUB_LINES")
@@ -56,13 +58,15 @@ Namespace TAPI3Lib
                 End If
             Next
             oWatcher = New FileSystemWatcher(Path.GetDirectoryName(Path.GetFullPath(sFile)), Path.GetFileName(sFile))
-            AddHandler oWatcher.Changed, Sub() RaiseEvent [Event](TAPI_EVENT.TE_TAPIOBJECT, TAPIOBJECT_EVENT.TE_REINIT)
+            oReinit = New Timer(Sub(o) RaiseEvent [Event](TAPI_EVENT.TE_TAPIOBJECT, TAPIOBJECT_EVENT.TE_REINIT))
+            AddHandler oWatcher.Changed, Sub() oReinit.Change(300, Timeout.Infinite)
             oWatcher.EnableRaisingEvents = True
         End Sub
 
         Public Sub Shutdown()
             If oWatcher IsNot Nothing Then oWatcher.Dispose()
             oWatcher = Nothing
+            If oReinit IsNot Nothing Then oReinit.Dispose()
             oAddresses.Clear()
             SyncLock oRunning
                 oRunning.Remove(Me)
