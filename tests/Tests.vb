@@ -15,6 +15,10 @@ Module Tests
 
     <STAThread()>
     Sub Main()
+        If Environment.GetCommandLineArgs().Length > 1 Then
+            HostClient()
+            Exit Sub
+        End If
         Dim sIni As String = cSettings.GetAppDataPath() & "TAPI.ini"
         Dim sSaved As String = If(File.Exists(sIni), File.ReadAllText(sIni), Nothing)
         Directory.CreateDirectory(cSettings.GetAppDataPath())
@@ -33,6 +37,11 @@ Module Tests
             Run("ClientSettingsReinitAndCallMonitor", AddressOf ClientSettingsReinitAndCallMonitor)
             Run("TrayLeftClickOpensMenu", AddressOf TrayLeftClickOpensMenu)
             ServiceTests.RunAll()
+            Dim sTestIni As String = File.ReadAllText(sIni)
+            File.Delete(sIni)
+            Run("ClientFirstUseSavesExtension", AddressOf ClientFirstUseSavesExtension)
+            File.WriteAllText(sIni, sTestIni)
+            Run("ClientRestartOnReinit", AddressOf ClientRestartOnReinit)
         Finally
             oRest.Kill()
             If sSaved Is Nothing Then File.Delete(sIni) Else File.WriteAllText(sIni, sSaved)
@@ -72,12 +81,12 @@ Module Tests
         Return o.GetType().GetMethod(sName, Flags).Invoke(o, oArgs)
     End Function
 
-    Public Function StartMono(ByVal sExe As String, ByVal sArgs As String) As Process
+    Public Function StartMono(ByVal sExe As String, ByVal sArgs As String, Optional ByVal sLines As String = Nothing) As Process
         Dim oInfo As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs)
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardOutput = True
         oInfo.WorkingDirectory = Path.GetDirectoryName(sExe)
-        oInfo.EnvironmentVariables("TAPI_STUB_LINES") = Path.Combine(sRepo, "stubs", "TAPI_Lines.txt")
+        oInfo.EnvironmentVariables("TAPI_STUB_LINES") = If(sLines, Path.Combine(sRepo, "stubs", "TAPI_Lines.txt"))
         oInfo.EnvironmentVariables("TAPI_STUB_CALL_MS") = "500"
         Dim oProcess As Process = Process.Start(oInfo)
         Thread.Sleep(1000)
@@ -327,6 +336,96 @@ Module Tests
         cTAPI.bIsClient = False
         CType(Fld(frm, "niMain"), NotifyIcon).Visible = False
         frm.Dispose()
+    End Sub
+
+    Private Const sClientArgs As String = """0|9398|2|german|http://127.0.0.1:9390/|tapi|tapi-secret|1|XNOX|0"""
+
+    ''' <summary>
+    ''' With the client's argument this program starts the client as the program does, and saves
+    ''' the settings dialog when it opens.
+    ''' </summary>
+    Private Sub HostClient()
+        Dim oTimer As New Windows.Forms.Timer With {.Interval = 500}
+        AddHandler oTimer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms
+                                        If TypeOf f Is frmSettings Then
+                                            CType(Fld(f, "butSave"), Button).PerformClick()
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        oTimer.Start()
+        GetType(frmMain).Assembly.GetType("selnoTor.TAPI_Status.Main").GetMethod("UtStr_Main").Invoke(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' Dials through the client's connector port until its line is up; True when the call was
+    ''' posted.
+    ''' </summary>
+    Private Function DialThroughClient(ByVal sNumber As String) As Boolean
+        For i As Integer = 1 To 30
+            Try
+                Using oClient As New TcpClient("127.0.0.1", 9398), oWriter As New StreamWriter(oClient.GetStream())
+                    oWriter.WriteLine("DIAL|" & sNumber)
+                End Using
+            Catch
+            End Try
+            Thread.Sleep(1000)
+            If Posts().Contains("dial=202&phone=0" & sNumber & "&") Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' First use, no TAPI.ini: the client finds its extension 202, opens the settings by itself,
+    ''' the save stores it and the client then dials from it.
+    ''' </summary>
+    Private Sub ClientFirstUseSavesExtension()
+        Dim oClient As Process = StartMono(Assembly.GetExecutingAssembly().Location, sClientArgs)
+        Try
+            cSettings.sINI_File = cSettings.GetAppDataPath() & "TAPI.ini"
+            WaitFor(Function() File.Exists(cSettings.sINI_File) AndAlso cSettings.GetIniItem("InternalNumber", "Client") <> "")
+            Equal("202", cSettings.GetIniItem("InternalNumber", "Client"), "stored extension")
+            Equal(True, DialThroughClient("0309"), "call from the stored extension posted")
+            ' The re-init after the save keeps the TAPI instance, and with it one handler each.
+            Thread.Sleep(3000)
+            Equal(1, Posts().Split(CChar(vbLf)).Count(Function(sPost) sPost.Contains("phone=00309&") And sPost.Contains("disconnected=True")), "posts of the call's end")
+        Finally
+            oClient.Kill()
+            oClient.WaitForExit()
+        End Try
+    End Sub
+
+    Private Function ClientProcesses() As List(Of Integer)
+        Dim oRunning As New List(Of Integer)
+        For Each sProc As String In Directory.GetDirectories("/proc")
+            Try
+                If File.ReadAllText(Path.Combine(sProc, "cmdline")).Contains("0|9398|2|") Then oRunning.Add(CInt(Path.GetFileName(sProc)))
+            Catch
+            End Try
+        Next
+        Return oRunning
+    End Function
+
+    ''' <summary>
+    ''' A change of the lines is TAPI's reinit: one restarted client replaces the current one.
+    ''' </summary>
+    Private Sub ClientRestartOnReinit()
+        Dim sLines As String = Path.Combine(Path.GetTempPath(), "tapi_test_client_lines.txt")
+        File.Copy(Path.Combine(sRepo, "stubs", "TAPI_Lines.txt"), sLines, True)
+        Dim oClient As Process = StartMono(Path.Combine(sRepo, "src", "bin", "Debug", "net48", "telephony.exe"), sClientArgs, sLines)
+        Try
+            Equal(True, DialThroughClient("0310"), "call before the reinit")
+            File.AppendAllText(sLines, "Line 204 Dora Lang|204" & vbLf)
+            Equal(True, oClient.WaitForExit(15000), "current client ended")
+            Equal(True, DialThroughClient("0311"), "call through the restarted client")
+            Equal(1, ClientProcesses().Count, "clients running")
+        Finally
+            If Not oClient.HasExited Then oClient.Kill()
+            For Each iId As Integer In ClientProcesses()
+                Process.GetProcessById(iId).Kill()
+            Next
+        End Try
     End Sub
 
 End Module
