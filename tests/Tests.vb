@@ -311,18 +311,7 @@ Module Tests
         CallPriv(frm, "Init")
         Equal("REGISTERED", Fld(frm, "oTAPI").TAPI_Lines(0, 2), "own extension registered")
 
-        Dim oTimer As New Windows.Forms.Timer With {.Interval = 200}
-        AddHandler oTimer.Tick, Sub()
-                                    For Each f As Form In Application.OpenForms
-                                        If TypeOf f Is frmSettings Then
-                                            oTimer.Stop()
-                                            CType(Fld(f, "cboInternalNumber"), ComboBox).SelectedItem = "202"
-                                            CType(Fld(f, "butSave"), Button).PerformClick()
-                                            Exit For
-                                        End If
-                                    Next
-                                End Sub
-        oTimer.Start()
+        SaveSettingsWhenOpen("202")
         CallPriv(frm, "OpenSettings", True)
         Equal("202", cTAPI.sInitInternalCallNumber, "new extension")
         WaitFor(Function() Not CType(Fld(frm, "thInitMain"), Thread).IsAlive)
@@ -338,6 +327,24 @@ Module Tests
         frm.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Saves the settings dialog when it opens, with sNumber chosen unless it is Nothing.
+    ''' </summary>
+    Private Sub SaveSettingsWhenOpen(ByVal sNumber As String)
+        Dim oTimer As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler oTimer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms
+                                        If TypeOf f Is frmSettings Then
+                                            oTimer.Stop()
+                                            If sNumber IsNot Nothing Then CType(Fld(f, "cboInternalNumber"), ComboBox).SelectedItem = sNumber
+                                            CType(Fld(f, "butSave"), Button).PerformClick()
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        oTimer.Start()
+    End Sub
+
     Private Const sClientArgs As String = """0|9398|2|german|http://127.0.0.1:9390/|tapi|tapi-secret|1|XNOX|0"""
 
     ''' <summary>
@@ -345,16 +352,7 @@ Module Tests
     ''' the settings dialog when it opens.
     ''' </summary>
     Private Sub HostClient()
-        Dim oTimer As New Windows.Forms.Timer With {.Interval = 500}
-        AddHandler oTimer.Tick, Sub()
-                                    For Each f As Form In Application.OpenForms
-                                        If TypeOf f Is frmSettings Then
-                                            CType(Fld(f, "butSave"), Button).PerformClick()
-                                            Exit For
-                                        End If
-                                    Next
-                                End Sub
-        oTimer.Start()
+        SaveSettingsWhenOpen(Nothing)
         GetType(frmMain).Assembly.GetType("selnoTor.TAPI_Status.Main").GetMethod("UtStr_Main").Invoke(Nothing, Nothing)
     End Sub
 
