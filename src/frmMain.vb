@@ -138,8 +138,8 @@ Partial Public Class frmMain
     End Sub
 
     Private Enum MouseFlag
-        LEFTDOWN = &H2
-        LEFTUP = &H4
+        LEFTDOWN = MOUSEEVENTF_LEFTDOWN
+        LEFTUP = MOUSEEVENTF_LEFTUP
     End Enum
     ''' <summary>
     ''' A click is a LEFTDOWN followed by a LEFTUP. Sending only the down flag leaves the button
