@@ -16,6 +16,7 @@ Public Class cActivityMonitorServer
     Private Shared m_ActivityInfo As String = "|"
     Private Shared m_LastActivityText As String = "|"
     Private Shared m_LastEventText As String = ""
+    Private Shared oArrayLock As New Object
 
     Shared Sub StartServer(sPort As String, bActivityMonitor_Active As Boolean)
         If bActivityMonitor_Active Then
@@ -64,23 +65,30 @@ Public Class cActivityMonitorServer
 
             thServer = New Threading.Thread(AddressOf ConnectionListener)
             thServer.Start()
-        Catch
+        Catch ex As Exception
+            cLog.WriteEventLog("Aktivitätsmonitor-Server (Port " & sActivityMonitor_Port & ") konnte nicht gestartet werden. " & ex.Message, EventLogEntryType.Error, 1005)
         End Try
     End Sub
 
     Private Shared Sub ConnectionListener()
         Try
             server.Start()
-        Catch
+        Catch ex As Exception
+            cLog.WriteEventLog("Aktivitätsmonitor-Server (Port " & sActivityMonitor_Port & ") konnte nicht gestartet werden. " & ex.Message, EventLogEntryType.Error, 1005)
+            Exit Sub
         End Try
 
         Do While True
             Try
-                iStreamRW_Index = iStreamRW_Index + 1
-                ReDim Preserve bClientAccepted(iStreamRW_Index)
-                ReDim Preserve client(iStreamRW_Index)
-                ReDim Preserve stream(iStreamRW_Index)
-                ReDim Preserve streamr(iStreamRW_Index)
+                ' A flag that a handler thread sets while the arrays are copied is kept: both
+                ' take oArrayLock.
+                SyncLock oArrayLock
+                    iStreamRW_Index = iStreamRW_Index + 1
+                    ReDim Preserve bClientAccepted(iStreamRW_Index)
+                    ReDim Preserve client(iStreamRW_Index)
+                    ReDim Preserve stream(iStreamRW_Index)
+                    ReDim Preserve streamr(iStreamRW_Index)
+                End SyncLock
 
                 client(iStreamRW_Index) = server.AcceptTcpClient
                 stream(iStreamRW_Index) = client(iStreamRW_Index).GetStream
@@ -102,13 +110,19 @@ Public Class cActivityMonitorServer
 
                 If sRead = "REGISTER_ACTIVITYMONITOR" Then
                     If client(CInt(iIndex)).Connected Then
-                        bClientAccepted(CInt(iIndex)) = True
+                        SyncLock oArrayLock
+                            bClientAccepted(CInt(iIndex)) = True
+                        End SyncLock
                         If cTAPI.bOnClose Then Exit Sub
 
                         Try
-                            Dim sendw As New StreamWriter(stream(CInt(iIndex)))
-                            sendw.WriteLine("REGISTER_ACTIVITYMONITOR_OK")
-                            sendw.Flush()
+                            ' Each write to a client's stream holds that stream, so lines from
+                            ' this thread and from the ActivityInfo setter do not interleave.
+                            SyncLock stream(CInt(iIndex))
+                                Dim sendw As New StreamWriter(stream(CInt(iIndex)))
+                                sendw.WriteLine("REGISTER_ACTIVITYMONITOR_OK")
+                                sendw.Flush()
+                            End SyncLock
                         Catch
                             If cTAPI.bOnClose Then Exit Sub
                         End Try
@@ -120,9 +134,11 @@ Public Class cActivityMonitorServer
                             If cTAPI.bOnClose Then Exit Sub
 
                             Try
-                                Dim sendw As New StreamWriter(stream(CInt(iIndex)))
-                                sendw.WriteLine(ActivityInfo)
-                                sendw.Flush()
+                                SyncLock stream(CInt(iIndex))
+                                    Dim sendw As New StreamWriter(stream(CInt(iIndex)))
+                                    sendw.WriteLine(ActivityInfo)
+                                    sendw.Flush()
+                                End SyncLock
                             Catch
                                 If cTAPI.bOnClose Then Exit Sub
                             End Try
@@ -136,6 +152,9 @@ Public Class cActivityMonitorServer
                 End If
             Loop
         Catch
+        Finally
+            ' A client that left or sent an unknown line is closed with its thread.
+            client(CInt(iIndex)).Close()
         End Try
     End Sub
 
@@ -154,9 +173,11 @@ Public Class cActivityMonitorServer
                             If cTAPI.bOnClose Then Exit Property
 
                             Try
-                                Dim sendw As New StreamWriter(stream(i))
-                                sendw.WriteLine(m_ActivityInfo)
-                                sendw.Flush()
+                                SyncLock stream(i)
+                                    Dim sendw As New StreamWriter(stream(i))
+                                    sendw.WriteLine(m_ActivityInfo)
+                                    sendw.Flush()
+                                End SyncLock
                                 Continue For
                             Catch
                                 If cTAPI.bOnClose Then Exit Property

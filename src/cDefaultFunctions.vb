@@ -37,6 +37,18 @@ Public Class cDefaultFunctions
     End Function
 
     ''' <summary>
+    ''' Sets bFlags(i) and returns True when it was clear. The test and the set are one step, so of
+    ''' two threads waiting for the same flag only one takes it.
+    ''' </summary>
+    Public Shared Function TakeFlag(ByVal bFlags() As Boolean, ByVal i As Integer) As Boolean
+        SyncLock bFlags
+            If bFlags(i) Then Return False
+            bFlags(i) = True
+            Return True
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' Nothing, empty or non-numeric values give 0; "12" gives 12.
     ''' </summary>
     Public Shared Function ConvertToLong(ByVal oValue As Object) As Long

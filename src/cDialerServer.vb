@@ -75,14 +75,17 @@ Public Class cDialerServer
 
             thServer = New Threading.Thread(AddressOf ConnectionListener)
             thServer.Start()
-        Catch
+        Catch ex As Exception
+            cLog.WriteEventLog("Dialer-Server (Port " & sDialer_Port & ") konnte nicht gestartet werden. " & ex.Message, EventLogEntryType.Error, 1005)
         End Try
     End Sub
 
     Private Shared Sub ConnectionListener()
         Try
             server.Start()
-        Catch
+        Catch ex As Exception
+            cLog.WriteEventLog("Dialer-Server (Port " & sDialer_Port & ") konnte nicht gestartet werden. " & ex.Message, EventLogEntryType.Error, 1005)
+            Exit Sub
         End Try
 
         Do While True
@@ -128,6 +131,9 @@ Public Class cDialerServer
                 End If
             Loop
         Catch
+        Finally
+            ' A client that left or sent an unknown line is closed with its thread.
+            client(CInt(iIndex)).Close()
         End Try
     End Sub
 End Class

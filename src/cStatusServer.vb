@@ -31,6 +31,7 @@ Public Class cStatusServer
     Public Shared Event ServiceInitCompleted()
     Public Shared bServiceInitCompleted As Boolean
     Public Shared sProviderInfo As String = ""
+    Private Shared oArrayLock As New Object
 
     Public Shared Sub StartServer(ByVal sPort As String)
         sStatus_Port = sPort
@@ -74,29 +75,36 @@ Public Class cStatusServer
 
     Private Shared Sub InitServer()
         Try
-            ' Listens on loopback only. A non-numeric port throws here and is swallowed, so no
+            ' Listens on loopback only. A non-numeric port throws here and is logged, so no
             ' listener thread starts.
             server = New TcpListener(IPAddress.Parse("127.0.0.1"), CInt(sStatus_Port))
             thServer = New Thread(AddressOf ConnectionListener)
             thServer.Start()
-        Catch
+        Catch ex As Exception
+            cLog.WriteEventLog("Status-Server (Port " & sStatus_Port & ") konnte nicht gestartet werden. " & ex.Message, EventLogEntryType.Error, 1005)
         End Try
     End Sub
 
     Private Shared Sub ConnectionListener()
         Try
             server.Start()
-        Catch
+        Catch ex As Exception
+            cLog.WriteEventLog("Status-Server (Port " & sStatus_Port & ") konnte nicht gestartet werden. " & ex.Message, EventLogEntryType.Error, 1005)
+            Exit Sub
         End Try
         While 1 = 1
             Try
                 ' The index grows before Accept, so slot 0 is never filled and live slots run from
                 ' 1 to iStreamRW_Index, which is the range StopServer walks.
-                iStreamRW_Index = iStreamRW_Index + 1
-                ReDim Preserve bClientAccepted(iStreamRW_Index)
-                ReDim Preserve client(iStreamRW_Index)
-                ReDim Preserve stream(iStreamRW_Index)
-                ReDim Preserve streamr(iStreamRW_Index)
+                ' A flag that a handler thread sets while the arrays are copied is kept: both
+                ' take oArrayLock.
+                SyncLock oArrayLock
+                    iStreamRW_Index = iStreamRW_Index + 1
+                    ReDim Preserve bClientAccepted(iStreamRW_Index)
+                    ReDim Preserve client(iStreamRW_Index)
+                    ReDim Preserve stream(iStreamRW_Index)
+                    ReDim Preserve streamr(iStreamRW_Index)
+                End SyncLock
                 client(iStreamRW_Index) = server.AcceptTcpClient
                 stream(iStreamRW_Index) = client(iStreamRW_Index).GetStream
                 streamr(iStreamRW_Index) = New StreamReader(stream(iStreamRW_Index))
@@ -144,7 +152,9 @@ Public Class cStatusServer
                         ' The connection is marked accepted only one second after the OK reply, so
                         ' pushes gated on bClientAccepted skip it until then.
                         Thread.Sleep(1000)
-                        bClientAccepted(iIndex) = True
+                        SyncLock oArrayLock
+                            bClientAccepted(iIndex) = True
+                        End SyncLock
                     End If
                 ElseIf sMessage = "GET_SERVICE_VERSION" Then
                     ' Replies only to accepted connections; an unregistered connection gets
@@ -164,7 +174,9 @@ Public Class cStatusServer
                         ' A connection gets REGISTER_CHECKER_OK only once. A repeat request, or a
                         ' connection already accepted as the status client, gets no reply.
                         If bClientAccepted(iIndex) = False Then
-                            bClientAccepted(iIndex) = True
+                            SyncLock oArrayLock
+                                bClientAccepted(iIndex) = True
+                            End SyncLock
 
                             If cTAPI.bOnClose = True Then Exit Sub
                             Try
@@ -210,6 +222,9 @@ Public Class cStatusServer
                 End If
             End While
         Catch
+        Finally
+            ' A client that left or sent an unknown line is closed with its thread.
+            client(iIndex).Close()
         End Try
     End Sub
 
@@ -222,16 +237,17 @@ Public Class cStatusServer
         If cTAPI.bOnClose = True Then Exit Sub
 
         Dim iIndex As Integer = sCallInfo.Substring(0, sCallInfo.IndexOf("|"))
-        ' The per-index busy flag keeps sends for the same index one at a time. The wait keeps
-        ' pumping messages and polls every 50 ms.
-        Do While cStatusServer.bOnSendCallInfo(iIndex) = True
+        ' The per-index busy flag keeps sends for the same index one at a time; it is taken in
+        ' the same step as it is found clear. The wait keeps pumping messages, polls every 50 ms
+        ' and ends when close begins.
+        Do Until cDefaultFunctions.TakeFlag(cStatusServer.bOnSendCallInfo, iIndex)
             Application.DoEvents()
-            If cStatusServer.bOnSendCallInfo(iIndex) = False Then Exit Do
+            If cTAPI.bOnClose = True Then Exit Sub
+            If cDefaultFunctions.TakeFlag(cStatusServer.bOnSendCallInfo, iIndex) Then Exit Do
             Thread.Sleep(50)
         Loop
         ' Checked again after the wait so nothing is sent once close has begun.
-        If cTAPI.bOnClose = True Then Exit Sub
-        cStatusServer.bOnSendCallInfo(iIndex) = True
+        If cTAPI.bOnClose = True Then cStatusServer.bOnSendCallInfo(iIndex) = False : Exit Sub
 
         sCallInfo = sCallInfo.Substring(sCallInfo.IndexOf("|") + 1)
 

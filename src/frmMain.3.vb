@@ -101,11 +101,10 @@ Partial Public Class frmMain
                 Thread.Sleep(100)
             End While
 
-            ' The version request is sent only when the listener came up.
-            If bInitListener_Failed Then Exit Sub
-
+            ' The version request is sent only when the listener came up; the rest of Init runs
+            ' either way.
             Try
-                If Not streamw Is Nothing Then
+                If Not bInitListener_Failed AndAlso Not streamw Is Nothing Then
                     streamw.WriteLine("GET_SERVICE_VERSION")
                     streamw.Flush()
                 End If
@@ -164,7 +163,9 @@ Partial Public Class frmMain
         ' Controls are removed from the last index down so the remaining indexes stay valid while
         ' removing.
         For i As Integer = iCount - 1 To 0 Step -1
+            Dim oControl As Control = panStatus.Controls(i)
             panStatus.Controls.RemoveAt(i)
+            oControl.Dispose()
         Next
 
         ' Liste der Lines initialisieren

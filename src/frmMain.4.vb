@@ -349,8 +349,8 @@ Partial Public Class frmMain
         Dim i As Integer = Call_Info_Current.TL_Index
         Dim Call_Info_Current_Copy As New cTAPI_Line
 
-        'Lock thread
-        While bCallConnected(i) = True
+        'Lock thread: the flag is taken in the same step as it is found clear.
+        While Not TakeFlag(bCallConnected, i)
 
             ' Lets queued window messages, including other call events, run while this event waits
             ' for line i to be released.
@@ -360,20 +360,17 @@ Partial Public Class frmMain
             If Call_Info_Current.TL_OnDisconnect Then Exit Sub
 
             'Remove lock
-            If bCallConnected(i) = False Then Exit While
+            If TakeFlag(bCallConnected, i) Then Exit While
 
             'Reduce CPU usage
             Thread.Sleep(20)
 
         End While
 
+        ' Every path from here clears the flag, so no other connected event for line i waits
+        ' forever; an early Exit Sub added after this point would block that line for good.
         'Progress disconnect
-        If Call_Info_Current.TL_OnDisconnect Then Exit Sub
-
-        ' Every path from here reaches the reset at the end of the method, so no other connected
-        ' event for line i waits forever; an early Exit Sub added after this point would block
-        ' that line for good.
-        bCallConnected(i) = True
+        If Call_Info_Current.TL_OnDisconnect Then bCallConnected(i) = False : Exit Sub
 
         Call_Info_Current_Copy = Call_Info_Current.Clone
         Dim sCall_Info As String = CallInfo(Call_Info_Current_Copy)
@@ -434,13 +431,13 @@ Partial Public Class frmMain
         Dim i As Integer = Call_Info_Current.TL_Index
         Dim Call_Info_Current_Copy As New cTAPI_Line
 
-        'Lock thread
-        While bCallDisconnected(i) = True
+        'Lock thread: the flag is taken in the same step as it is found clear.
+        While Not TakeFlag(bCallDisconnected, i)
 
             Application.DoEvents()
 
             'Remove lock
-            If bCallDisconnected(i) = False Then Exit While
+            If TakeFlag(bCallDisconnected, i) Then Exit While
 
             'Reduce CPU usage
             Thread.Sleep(20)
@@ -449,7 +446,6 @@ Partial Public Class frmMain
 
         ' Every path after this point reaches the reset at the end of the method, so a later
         ' disconnect on line i is not blocked.
-        bCallDisconnected(i) = True
 
         Call_Info_Current_Copy = Call_Info_Current.Clone
         Dim sCall_Info As String
@@ -502,8 +498,8 @@ Partial Public Class frmMain
         Dim i As Integer = Call_Info_Current.TL_Index
         Dim Call_Info_Current_Copy As New cTAPI_Line
 
-        'Lock thread
-        While bCallOutgoing(i) = True
+        'Lock thread: the flag is taken in the same step as it is found clear.
+        While Not TakeFlag(bCallOutgoing, i)
 
             Application.DoEvents()
 
@@ -511,7 +507,7 @@ Partial Public Class frmMain
             If Call_Info_Current.TL_OnDisconnect Then Exit Sub
 
             'Remove lock
-            If bCallOutgoing(i) = False Then Exit While
+            If TakeFlag(bCallOutgoing, i) Then Exit While
 
             'Reduce CPU usage
             Thread.Sleep(20)
@@ -519,9 +515,7 @@ Partial Public Class frmMain
         End While
 
         'Progress disconnect
-        If Call_Info_Current.TL_OnDisconnect Then Exit Sub
-
-        bCallOutgoing(i) = True
+        If Call_Info_Current.TL_OnDisconnect Then bCallOutgoing(i) = False : Exit Sub
 
         Call_Info_Current_Copy = Call_Info_Current.Clone
 
@@ -578,8 +572,8 @@ Partial Public Class frmMain
         Dim i As Integer = Call_Info_Current.TL_Index
         Dim Call_Info_Current_Copy As New cTAPI_Line
 
-        'Lock thread
-        While bCallIncoming(i) = True
+        'Lock thread: the flag is taken in the same step as it is found clear.
+        While Not TakeFlag(bCallIncoming, i)
 
             Application.DoEvents()
 
@@ -587,7 +581,7 @@ Partial Public Class frmMain
             If Call_Info_Current.TL_OnDisconnect Then Exit Sub
 
             'Remove lock
-            If bCallIncoming(i) = False Then Exit While
+            If TakeFlag(bCallIncoming, i) Then Exit While
 
             'Reduce CPU usage
             Thread.Sleep(20)
@@ -595,9 +589,7 @@ Partial Public Class frmMain
         End While
 
         'Progress disconnect
-        If Call_Info_Current.TL_OnDisconnect Then Exit Sub
-
-        bCallIncoming(i) = True
+        If Call_Info_Current.TL_OnDisconnect Then bCallIncoming(i) = False : Exit Sub
 
         Call_Info_Current_Copy = Call_Info_Current.Clone
 

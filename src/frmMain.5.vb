@@ -543,12 +543,13 @@ Partial Public Class frmMain
         Catch
 
             ' An icon or balloon failure at startup returns False before any polling.
+            oServiceMonitor.Close()
             Return False
         End Try
 
         Do While True
             Application.DoEvents()
-            If bOnShutdown Then Return False
+            If bOnShutdown Then oServiceMonitor.Close() : Return False
             If bOnStartup = True Then
                 Thread.Sleep(100)
             Else
@@ -569,12 +570,15 @@ Partial Public Class frmMain
                     StatusText(sStatusStoppedService)
 
                     Dim icoBusyError As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Error.ico"))
-                    niMain.Icon = icoBusyError
-                    HideBallonTip()
-                    niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusStoppedService, ToolTipIcon.Warning)
-                    Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusStoppedService, True, True, tapiLogType.Application)
-                    lblStatusType.ImageIndex = tapiStatusImage.Automatic
-                    niMain.Text = GetNotifyIconText(sStatusStoppedService)
+                    ' The tray icon and the status label belong to the window's thread.
+                    Me.Invoke(New Action(Sub()
+                        niMain.Icon = icoBusyError
+                        HideBallonTip()
+                        niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusStoppedService, ToolTipIcon.Warning)
+                        Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusStoppedService, True, True, tapiLogType.Application)
+                        lblStatusType.ImageIndex = tapiStatusImage.Automatic
+                        niMain.Text = GetNotifyIconText(sStatusStoppedService)
+                    End Sub))
 
                 ElseIf oServiceMonitor.Status = ServiceControllerStatus.StartPending Then
                     bServiceRunning = False
@@ -587,12 +591,14 @@ Partial Public Class frmMain
                     Me.Invoke(New Action(AddressOf HideStatusBar))
                     StatusText(sStatusStartService)
                     Dim icoBusyError As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Busy.ico"))
-                    niMain.Icon = icoBusyError
-                    HideBallonTip()
-                    niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusStartService, ToolTipIcon.Info)
-                    Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusStartService, True, True, tapiLogType.Application)
-                    lblStatusType.ImageIndex = tapiStatusImage.Busy
-                    niMain.Text = GetNotifyIconText(sStatusStartService)
+                    Me.Invoke(New Action(Sub()
+                        niMain.Icon = icoBusyError
+                        HideBallonTip()
+                        niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusStartService, ToolTipIcon.Info)
+                        Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusStartService, True, True, tapiLogType.Application)
+                        lblStatusType.ImageIndex = tapiStatusImage.Busy
+                        niMain.Text = GetNotifyIconText(sStatusStartService)
+                    End Sub))
 
                 ElseIf oServiceMonitor.Status = ServiceControllerStatus.Running Then
                     bStoppedService = False
@@ -619,27 +625,32 @@ Partial Public Class frmMain
                     Me.Invoke(New Action(AddressOf HideStatusBar))
                     StatusText(sStatusUnknownService)
                     Dim icoBusyError As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Error.ico"))
-                    niMain.Icon = icoBusyError
-                    HideBallonTip()
-                    niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusUnknownService, ToolTipIcon.Info)
-                    Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusUnknownService, True, True, tapiLogType.Application)
-                    lblStatusType.ImageIndex = tapiStatusImage.Automatic
-                    niMain.Text = GetNotifyIconText(sStatusUnknownService)
+                    Me.Invoke(New Action(Sub()
+                        niMain.Icon = icoBusyError
+                        HideBallonTip()
+                        niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusUnknownService, ToolTipIcon.Info)
+                        Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusUnknownService, True, True, tapiLogType.Application)
+                        lblStatusType.ImageIndex = tapiStatusImage.Automatic
+                        niMain.Text = GetNotifyIconText(sStatusUnknownService)
+                    End Sub))
                 End If
             Catch
                 ' An exception from Refresh or Status, such as for a service that is not
                 ' installed, ends the watch for good.
                 Me.Invoke(New Action(AddressOf HideStatusBar))
                 StatusText(sStatusNotInstalledService)
-                lblStatusType.ImageIndex = tapiStatusImage.Automatic
-                Dim icoBusyError As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Error.ico"))
+                Me.Invoke(New Action(Sub()
+                    lblStatusType.ImageIndex = tapiStatusImage.Automatic
+                    Dim icoBusyError As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Error.ico"))
 
-                niMain.Icon = icoBusyError
-                HideBallonTip()
-                niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusNotInstalledService, ToolTipIcon.Error)
-                Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusNotInstalledService, True, True, tapiLogType.Application)
+                    niMain.Icon = icoBusyError
+                    HideBallonTip()
+                    niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusNotInstalledService, ToolTipIcon.Error)
+                    Me.Invoke(New Action(Of String, Boolean, Boolean, Integer)(AddressOf Log), sStatusNotInstalledService, True, True, tapiLogType.Application)
 
-                niMain.Text = GetNotifyIconText(sStatusNotInstalledService)
+                    niMain.Text = GetNotifyIconText(sStatusNotInstalledService)
+                End Sub))
+                oServiceMonitor.Close()
                 Return False
             End Try
         Loop

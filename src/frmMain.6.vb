@@ -114,18 +114,17 @@ Partial Public Class frmMain
 
         iTL_Index = Call_Info.TL_Index
 
-        While bOnPOST_Call(iTL_Index) = True
+        ' The flag is taken in the same step as it is found clear.
+        While Not TakeFlag(bOnPOST_Call, iTL_Index)
             Application.DoEvents()
-            If bOnPOST_Call(iTL_Index) = False Then
+            If TakeFlag(bOnPOST_Call, iTL_Index) Then
                 Exit While
             Else
                 Thread.Sleep(50)
             End If
         End While
 
-        If bOnClose Then Exit Sub
-
-        bOnPOST_Call(iTL_Index) = True
+        If bOnClose Then bOnPOST_Call(iTL_Index) = False : Exit Sub
 
         Dim sData As String
         Dim request As System.Net.HttpWebRequest
@@ -492,8 +491,14 @@ Partial Public Class frmMain
         Next iRetries
     End Sub
 
-    Private Shared Function RemoteCertValidate(ByVal sender As Object, ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
-        Return True
+    ''' <summary>
+    ''' With certificate validation disabled, a certificate error is accepted only for a request to
+    ''' the configured server (sURL); every other connection of the process keeps the check.
+    ''' </summary>
+    Private Function RemoteCertValidate(ByVal sender As Object, ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+        If sslPolicyErrors = Net.Security.SslPolicyErrors.None Then Return True
+        Dim oRequest As System.Net.HttpWebRequest = TryCast(sender, System.Net.HttpWebRequest)
+        Return bDisableCertificateValidation AndAlso oRequest IsNot Nothing AndAlso oRequest.RequestUri.Host = New Uri(sURL).Host
     End Function
 
     Private Sub REST_RegisterServer()
@@ -540,6 +545,7 @@ Partial Public Class frmMain
 
             requestStream = request.GetRequestStream()
             requestStream.Write(bytesToSend, 0, bytesToSend.Length)
+            requestStream.Close()
 
             response = request.GetResponse
 
@@ -648,7 +654,7 @@ Partial Public Class frmMain
         End If
 
         sData = "staff_location=" & iTAPI_UnitNumber
-        sData &= "&message=" & sError
+        sData &= "&message=" & Uri.EscapeDataString(sError)
         sData &= "&direct_dial=" & sInternalCallNumber
 
         bytesToSend = ASCIIEncoding.UTF8.GetBytes(sData)

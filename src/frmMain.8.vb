@@ -130,11 +130,13 @@ Partial Public Class frmMain
         Try
 
           ' Padding to five digits makes the string keys sort numerically: 7 becomes "00007" and
-          ' 123 becomes "00123". A duplicate extension makes Add throw, and the catch then leaves
-          ' before any control is moved.
+          ' 123 becomes "00123". A repeated extension gets "|" and its index, like the error rows,
+          ' so it sorts beside the first one and is placed by tag.
           If IsNumeric(sArray(1)) = True Then
             ' Die 'normale' Sortierung
-            slSort.Add(ConvertToLong(sArray(1)).ToString("0000#"), sArray(1) & "|" & sArray(2))
+            sKey = ConvertToLong(sArray(1)).ToString("0000#")
+            If slSort.ContainsKey(sKey) Then sKey &= "|" & iIndex
+            slSort.Add(sKey, sArray(1) & "|" & sArray(2))
 
           Else
 
@@ -481,7 +483,7 @@ Partial Public Class frmMain
     Dim iMaxLengthTapiLineName As Integer = 0
     Dim sTAPILineName As String = ""
     ' The static flag stops a second call from opening another dialog and is cleared at the end.
-    ' The form is created before this check.
+    ' The form is created before this check and disposed when the call leaves there.
     Static bIsActive As Boolean
 
     sFrmSettings = Me.FindForm.GetType().Namespace & ".frmSettings"
@@ -489,6 +491,7 @@ Partial Public Class frmMain
 
     If bIsActive = True Then
 
+      objSettings.Dispose()
       Exit Sub
 
     Else
