@@ -36,6 +36,7 @@ Module Tests
             Run("CallMonitorShowsCall", AddressOf CallMonitorShowsCall)
             Run("ClientSettingsReinitAndCallMonitor", AddressOf ClientSettingsReinitAndCallMonitor)
             Run("TrayLeftClickOpensMenu", AddressOf TrayLeftClickOpensMenu)
+            Run("StatusWindowFollowsService", AddressOf StatusWindowFollowsService)
             ServiceTests.RunAll()
             Dim sTestIni As String = File.ReadAllText(sIni)
             File.Delete(sIni)
@@ -193,8 +194,13 @@ Module Tests
         SetFld(frm, "sPasswort", "tapi-secret")
         SetFld(frm, "iTAPI_UnitNumber", 1)
         SetFld(frm, "iConnectionAttemptsMax", 1)
+        SetFld(frm, "bDisableCertificateValidation", True)
         CallPriv(frm, "REST_Connect")
         Equal(False, Fld(frm, "bREST_Error_OnConnect"), "connect error")
+        Dim oCheck As Security.RemoteCertificateValidationCallback = ServicePointManager.ServerCertificateValidationCallback
+        Equal(True, oCheck(WebRequest.Create("https://127.0.0.1:9390/"), Nothing, Nothing, Security.SslPolicyErrors.RemoteCertificateChainErrors), "certificate error, configured server")
+        Equal(False, oCheck(WebRequest.Create("https://localhost:9390/"), Nothing, Nothing, Security.SslPolicyErrors.RemoteCertificateChainErrors), "certificate error, other server")
+        ServicePointManager.ServerCertificateValidationCallback = Nothing
         Equal("Anna Berger|201|20-1", cTAPI.Staff(0, 0) & "|" & cTAPI.Staff(0, 1) & "|" & cTAPI.Staff(0, 2), "first staff member")
         Equal("Clara Wolf", cTAPI.Staff(2, 0), "third staff member")
         Equal("", cTAPI.Staff(3, 0), "member of another unit left out")
@@ -282,6 +288,30 @@ Module Tests
         CallPriv(frm, "niMain_MouseClick", niMain, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Equal(True, cm.Visible, "menu open")
         cm.Close()
+        frm.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' The status window from its start, with the service stopped (none runs yet). Its watcher
+    ''' thread shows the state; with the cross-thread check on, a control set from that thread
+    ''' would throw.
+    ''' </summary>
+    Private Sub StatusWindowFollowsService()
+        Dim frm As New frmMain
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            ' The program opens it with ShowDialog, which makes the window before it is shown.
+            Dim oHandle As IntPtr = frm.Handle
+            frm.Show()
+            Dim thWatch As Thread = Fld(frm, "thCheckRunningTapiService")
+            WaitFor(Function() CType(Fld(frm, "lblStatus"), Label).Text = Fld(frm, "sStatusStoppedService"))
+            Equal(Fld(frm, "sStatusStoppedService"), CType(Fld(frm, "lblStatus"), Label).Text, "status")
+            SetFld(frm, "bOnShutdown", True)
+            WaitFor(Function() Not thWatch.IsAlive)
+            Equal(False, thWatch.IsAlive, "watcher ended")
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
         frm.Dispose()
     End Sub
 
