@@ -293,25 +293,28 @@ Module Tests
 
     ''' <summary>
     ''' The status window from its start, with the service stopped (none runs yet). Its watcher
-    ''' thread shows the state; with the cross-thread check on, a control set from that thread
-    ''' would throw.
+    ''' thread shows the state; the status image, set from that thread, would be redrawn there
+    ''' and not on the window's thread.
     ''' </summary>
     Private Sub StatusWindowFollowsService()
         Dim frm As New frmMain
-        Control.CheckForIllegalCrossThreadCalls = True
-        Try
-            ' The program opens it with ShowDialog, which makes the window before it is shown.
-            Dim oHandle As IntPtr = frm.Handle
-            frm.Show()
-            Dim thWatch As Thread = Fld(frm, "thCheckRunningTapiService")
-            WaitFor(Function() CType(Fld(frm, "lblStatus"), Label).Text = Fld(frm, "sStatusStoppedService"))
-            Equal(Fld(frm, "sStatusStoppedService"), CType(Fld(frm, "lblStatus"), Label).Text, "status")
-            SetFld(frm, "bOnShutdown", True)
-            WaitFor(Function() Not thWatch.IsAlive)
-            Equal(False, thWatch.IsAlive, "watcher ended")
-        Finally
-            Control.CheckForIllegalCrossThreadCalls = False
-        End Try
+        ' The program opens it with ShowDialog, which makes the window before it is shown.
+        Dim oHandle As IntPtr = frm.Handle
+        Dim lblStatusType As Label = Fld(frm, "lblStatusType")
+        lblStatusType.ImageIndex = tapiStatusImage.Busy
+        Dim oWindowThread As Thread = Thread.CurrentThread
+        Dim bOtherThread As Boolean = False
+        AddHandler lblStatusType.Invalidated, Sub() bOtherThread = bOtherThread Or Thread.CurrentThread IsNot oWindowThread
+        frm.Show()
+        Dim thWatch As Thread = Fld(frm, "thCheckRunningTapiService")
+        WaitFor(Function() CType(Fld(frm, "lblStatus"), Label).Text = Fld(frm, "sStatusStoppedService") AndAlso lblStatusType.ImageIndex = tapiStatusImage.Automatic)
+        Equal(Fld(frm, "sStatusStoppedService"), CType(Fld(frm, "lblStatus"), Label).Text, "status")
+        Equal(False, bOtherThread, "status image set on the window's thread")
+        SetFld(frm, "bOnShutdown", True)
+        WaitFor(Function() Not thWatch.IsAlive)
+        Equal(False, thWatch.IsAlive, "watcher ended")
+        ' As the program's close does: the tray icon is not among the form's components here.
+        CType(Fld(frm, "niMain"), NotifyIcon).Dispose()
         frm.Dispose()
     End Sub
 
