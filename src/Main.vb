@@ -4,21 +4,6 @@ Module Main
 
   <STAThread()> _
   Public Sub Main()
-    UtStr_Main()
-  End Sub
-
-  ''' <summary>
-  ''' No argument: status window; the client's pipe-separated argument: client; any other
-  ''' argument (e.g. "service"): the TAPI service. The client also sets bIsService, since StartUp
-  ''' treats every instance without it as the status window.
-  ''' </summary>
-  Public Sub SetMode(ByVal frm As frmMain, ByVal sArgs() As String)
-    If sArgs.Length < 2 Then Exit Sub
-    frm.bIsClient = sArgs(1).Contains("|")
-    frm.bIsService = True
-  End Sub
-
-  Public Sub UtStr_Main()
 
     System.Windows.Forms.Application.EnableVisualStyles()
 
@@ -35,6 +20,17 @@ Module Main
 
     End
 
+  End Sub
+
+  ''' <summary>
+  ''' No argument: status window; the client's pipe-separated argument: client; any other
+  ''' argument (e.g. "service"): the TAPI service. The client also sets bIsService, since StartUp
+  ''' treats every instance without it as the status window.
+  ''' </summary>
+  Public Sub SetMode(ByVal frm As frmMain, ByVal sArgs() As String)
+    If sArgs.Length < 2 Then Exit Sub
+    frm.bIsClient = sArgs(1).Contains("|")
+    frm.bIsService = True
   End Sub
 
 End Module

@@ -348,7 +348,7 @@ Public Class cStatusServer
         End If
     End Sub
 
-    Public Shared Sub SendLineInfo(ByVal iTapiLineIndex As Integer, ByVal sAddressName As String, ByVal sDiableAddress As String)
+    Public Shared Sub SendLineInfo(ByVal iTapiLineIndex As Integer, ByVal sAddressName As String, ByVal sDialableAddress As String)
         If cTAPI.bOnClose = True Then Exit Sub
         If bClientAccepted(iIndex_Status) = True Then
             If client(iIndex_Status).Connected = True Then
@@ -357,7 +357,7 @@ Public Class cStatusServer
                     Dim sWriter As New StreamWriter(stream(iIndex_Status))
                     ' Fields are joined with "|" without escaping, so the values must not contain
                     ' "|".
-                    sWriter.WriteLine("LINE_INFO|" & iTapiLineIndex & "|" & sAddressName & "|" & sDiableAddress)
+                    sWriter.WriteLine("LINE_INFO|" & iTapiLineIndex & "|" & sAddressName & "|" & sDialableAddress)
                     sWriter.Flush()
                     sWriter = Nothing
                     GC.Collect()

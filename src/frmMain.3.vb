@@ -559,10 +559,10 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub LineInfo(ByVal iTapiLineIndex As Integer, ByVal sAddressName As String, ByVal sDiableAddress As String)
+    Private Sub LineInfo(ByVal iTapiLineIndex As Integer, ByVal sAddressName As String, ByVal sDialableAddress As String)
         ' This always goes to the UI thread. RefreshStatus_LineInfo itself returns at once outside
         ' the GUI.
-        Me.Invoke(New Action(Of Integer, String, String)(AddressOf RefreshStatus_LineInfo), iTapiLineIndex, sAddressName, sDiableAddress)
+        Me.Invoke(New Action(Of Integer, String, String)(AddressOf RefreshStatus_LineInfo), iTapiLineIndex, sAddressName, sDialableAddress)
     End Sub
 
     Private Sub LineRegistered(ByVal iLineCountRegistered As Integer, ByVal iMaxLengthInternalCallNumber As Integer, _
@@ -642,7 +642,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub RefreshStatus_LineInfo(ByVal iTapiLineIndex As Integer, ByVal sAddressName As String, ByVal sDiableAddress As String)
+    Private Sub RefreshStatus_LineInfo(ByVal iTapiLineIndex As Integer, ByVal sAddressName As String, ByVal sDialableAddress As String)
         If bIsGUI = False Then Exit Sub ' nur in der GUI anzeigen, nicht bei windowsStartupHandler oder Fehlerbericht
 
         Dim lblLine As Label
@@ -653,7 +653,7 @@ Partial Public Class frmMain
 
         ' The line is stored in the array first so the scan below finds it.
         oTAPI.TAPI_Lines(iTapiLineIndex, 0) = sAddressName
-        oTAPI.TAPI_Lines(iTapiLineIndex, 1) = sDiableAddress
+        oTAPI.TAPI_Lines(iTapiLineIndex, 1) = sDialableAddress
 
         Dim sInternalNumber As String
         Dim sName As String

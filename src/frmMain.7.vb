@@ -39,8 +39,8 @@ Partial Public Class frmMain
                 TopMost = False
 
                 ' MessageBox is visible -> prevent change and show MessageBox only once
-                If i = True Then Exit Sub
-                i = True
+                If bOnCloseQuestion = True Then Exit Sub
+                bOnCloseQuestion = True
 
                 ' The title equals sWindowsTextCharToCheck only when another process set it (see
                 ' WndProc). Then no question is asked: the title is restored and the window
@@ -50,7 +50,7 @@ Partial Public Class frmMain
                     ' Service -> Ask user if GUI should be closed (main service always runs on background)
                     If bServiceRunning = True Then
                         If MessageBox.Show(Me, "selnoTor TAPI-Status wirklich beenden?" & vbNewLine & vbNewLine & "Hinweis:" & vbNewLine & "Der selnoTor TAPI-Dienst wird dadurch nicht beendet.", "TAPI-Status beenden", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.No Then
-                            i = False
+                            bOnCloseQuestion = False
                             Exit Sub
                         End If
 
@@ -60,7 +60,7 @@ Partial Public Class frmMain
                         If bIsClient = True Then
                             If bClient_TAPI_Line_Registered = True Then
                                 If MessageBox.Show(Me, cLanguage.GetLngString(5507, Nothing), cLanguage.GetLngString(5508, Nothing), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.No Then
-                                    i = False
+                                    bOnCloseQuestion = False
                                     Exit Sub
                                 End If
                             End If
@@ -252,11 +252,11 @@ Partial Public Class frmMain
         TopMost = False
 
         ' MessageBox is visible -> prevent change and show MessageBox only once
-        If f = True Then Exit Sub
-        f = True
+        If bOnInfoMessage = True Then Exit Sub
+        bOnInfoMessage = True
 
         MessageBox.Show(Me, "selnoTor TAPI-Status" & vbNewLine & vbNewLine & sVersionText & " " & sVersion & vbNewLine & vbNewLine & "© 1997-2022 selnoTor software GmbH" & vbNewLine & vbNewLine & "www.selnotor.example", sInformation, MessageBoxButtons.OK, MessageBoxIcon.Information)
-        f = False
+        bOnInfoMessage = False
 
     End Sub
 
@@ -867,7 +867,7 @@ Partial Public Class frmMain
                 ' closed connection lands in the Else branch.
                 If Not msg = "" Then
 
-                    j = True
+                    bMessageReceived = True
 
                     ' Get message
                     arrGetMsg = msg.Split("|"c)
@@ -932,8 +932,8 @@ Partial Public Class frmMain
 
                     ' "Connection lost" is logged once per outage, and again only after a
                     ' non-empty line has arrived.
-                    If j = True Then
-                        j = False
+                    If bMessageReceived = True Then
+                        bMessageReceived = False
                         UpdateLog(sConnectionToServiceLost, False, True, 0)
                     End If
 

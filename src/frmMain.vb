@@ -223,9 +223,9 @@ Partial Public Class frmMain
 
     'Serviceart
     Public bIsService As Boolean
-    ' "Message box is open" flags of CloseApplication (i) and cmInfo_Click (f); j: a line came
-    ' in since the connection was last seen lost (Listen).
-    Private i, f, j As Boolean
+    ' The message box of CloseApplication or cmInfo_Click is open; a line came in since the
+    ' connection was last seen lost (Listen).
+    Private bOnCloseQuestion, bOnInfoMessage, bMessageReceived As Boolean
     Private bVisible As Boolean
     Private bAppClosed As Boolean
     Private iLogTextLength As Integer

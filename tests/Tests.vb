@@ -386,7 +386,7 @@ Module Tests
     ''' </summary>
     Private Sub HostClient()
         SaveSettingsWhenOpen(Nothing)
-        GetType(frmMain).Assembly.GetType("selnoTor.TAPI_Status.Main").GetMethod("UtStr_Main").Invoke(Nothing, Nothing)
+        GetType(frmMain).Assembly.GetType("selnoTor.TAPI_Status.Main").GetMethod("Main").Invoke(Nothing, Nothing)
     End Sub
 
     ''' <summary>
