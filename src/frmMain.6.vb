@@ -302,15 +302,15 @@ Partial Public Class frmMain
             Try
                 'http://stackoverflow.com/questions/26776956/ensure-ssl-tls-version-in-net
                 Try
-                    System.Net.ServicePointManager.SecurityProtocol = CType(3072, System.Net.SecurityProtocolType) Or CType(768, System.Net.SecurityProtocolType) Or CType(192, System.Net.SecurityProtocolType) Or CType(48, System.Net.SecurityProtocolType)
+                    System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12 Or System.Net.SecurityProtocolType.Tls11 Or System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Ssl3
                 Catch
                     Try
                         'SSLv3, Tls11, Tls
-                        System.Net.ServicePointManager.SecurityProtocol = CType(192, System.Net.SecurityProtocolType) Or CType(48, System.Net.SecurityProtocolType) Or CType(768, System.Net.SecurityProtocolType)
+                        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Ssl3 Or System.Net.SecurityProtocolType.Tls11
                     Catch
                         Try
                             'SSLv3, Tls
-                            System.Net.ServicePointManager.SecurityProtocol = CType(192, System.Net.SecurityProtocolType) Or CType(48, System.Net.SecurityProtocolType)
+                            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Ssl3
                         Catch
                         End Try
                     End Try

@@ -525,15 +525,15 @@ Partial Public Class frmMain
       objDummy.TopMost = False
       objDummy.TopMost = True
 
-      ShowWindow(objDummy.Handle, 1)
+      ShowWindow(objDummy.Handle, SW_SHOWNORMAL)
 
       objDummy.BringToFront()
       objDummy.Activate()
 
       ' Klick:
       '   send a left click
-      mouse_event(CInt(MouseFlag.LEFTDOWN), 1, 1, 0, 0)
-      mouse_event(CInt(MouseFlag.LEFTUP), 1, 1, 0, 0)
+      mouse_event(MouseFlag.LEFTDOWN, 1, 1, 0, 0)
+      mouse_event(MouseFlag.LEFTUP, 1, 1, 0, 0)
 
       objDummy.Dispose()
       objDummy = Nothing
