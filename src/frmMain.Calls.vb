@@ -254,11 +254,9 @@ Partial Public Class frmMain
                 End If
 
                 'Clear the log to prevent a possible out of memory exception
-                Dim tmpString As String = txtLog.Text
-
                 ' Splitting on CR counts lines: once the box already holds more than 500 lines it
                 ' is emptied before the new entry is added.
-                If tmpString.Split(CType(vbCr, Char)).Length > iLogCount Then
+                If txtLog.Text.Split(CType(vbCr, Char)).Length > iLogCount Then
 
                     'Clear the log
                     txtLog.Text = ""
@@ -647,8 +645,8 @@ Partial Public Class frmMain
         If frmCM Is Nothing Then
             ' Type.GetType with only a namespace-qualified name searches the calling assembly, so
             ' frmCallMonitor must live in this assembly and in this form's namespace.
-            Dim sCallMonitorName As String = Me.FindForm.[GetType]().Namespace & ".frmCallMonitor"
-            frmCM = Activator.CreateInstance(Type.[GetType](sCallMonitorName))
+            Dim sCallMonitorName As String = Me.FindForm.GetType().Namespace & ".frmCallMonitor"
+            frmCM = Activator.CreateInstance(Type.GetType(sCallMonitorName))
         End If
 
         'Check if call monitor is empty

@@ -40,9 +40,9 @@ Partial Public Class frmMain
 
         If bIsClient Then
             If Not bIsTS Then
-                cmAnrufmonitor.Visible() = True
+                cmAnrufmonitor.Visible = True
             End If
-            cmEinstellungen.Visible() = True
+            cmEinstellungen.Visible = True
             RefreshStatus_InitTAPI()
         End If
 
@@ -174,8 +174,8 @@ Partial Public Class frmMain
 
         ' This clears the added flags so RefreshStatus_LineInfo builds every row again for the new
         ' panel.
-        For i As Integer = 0 To iControlIndexAdded.GetLength(0) - 1
-            iControlIndexAdded(i) = False
+        For i As Integer = 0 To bControlIndexAdded.GetLength(0) - 1
+            bControlIndexAdded(i) = False
         Next
 
         Me.Refresh()
@@ -506,7 +506,7 @@ Partial Public Class frmMain
             niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sText, ToolTipIcon.Error)
             niMain.Text = GetNotifyIconText(sText)
             lblStatus.Text = sText
-            lblStatusType.ImageIndex = 1
+            lblStatusType.ImageIndex = tapiStatusImage.Busy
         End If
         prgStatus.Visible = False
 
@@ -628,7 +628,7 @@ Partial Public Class frmMain
 
         lblStatus.Text = sStatusInitTAPI
         lblStatus.Refresh()
-        lblStatusType.ImageIndex = 0
+        lblStatusType.ImageIndex = tapiStatusImage.Automatic
 
         Dim icon As System.Drawing.Icon
         icon = New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Busy.ico"))
@@ -658,13 +658,13 @@ Partial Public Class frmMain
         Dim sInternalNumber As String
         Dim sName As String
 
-        ' Every call scans all rows again. iControlIndexAdded makes sure each row gets its
+        ' Every call scans all rows again. bControlIndexAdded makes sure each row gets its
         ' controls and adds to iLineCount only once.
         For ii = 0 To oTAPI.TAPI_Lines.GetLength(0) - 1
-            If Not iControlIndexAdded(ii) Then
+            If Not bControlIndexAdded(ii) Then
                 sName = cDefaultFunctions.ConvertToString(oTAPI.TAPI_Lines(ii, 0)) ' Address Name
                 If sName <> "" Then
-                    iControlIndexAdded(ii) = True
+                    bControlIndexAdded(ii) = True
                     iLineCount += 1
 
                     ' TAPI-Line - intern Nummer kompakt anzeigen

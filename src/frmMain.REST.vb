@@ -6,9 +6,6 @@ Partial Public Class frmMain
 
     'URL, Benutzer, Passwort
 
-
-    Private d As Integer
-
     Private Sub ReadSettings_Client(ByVal sConnector_Port As String)
 
         Dim sINI As String
@@ -211,16 +208,16 @@ Partial Public Class frmMain
             requestStream.Write(bytesToSend, 0, bytesToSend.Length)
             requestStream.Close()
 
-            Dim bException As Boolean
+            Dim bGotResponse As Boolean
             Dim response As System.Net.WebResponse = Nothing
 
-            bException = False
+            bGotResponse = False
             Try
                 response = request.GetResponse
-                bException = True
+                bGotResponse = True
             Catch
             End Try
-            If bException = False Then
+            If bGotResponse = False Then
                 Thread.Sleep(200)
                 response = request.GetResponse
             End If
@@ -616,7 +613,7 @@ Partial Public Class frmMain
 
         Dim sData As String
         Dim request As System.Net.HttpWebRequest
-        Dim bExceptionOccurred As Boolean
+        Dim bGotResponse As Boolean
 
         If iTAPI_Line_Index <> -1 Then
             'Dial Error Start Event
@@ -672,13 +669,13 @@ Partial Public Class frmMain
 
             Dim response As System.Net.WebResponse = Nothing
 
-            bExceptionOccurred = False
+            bGotResponse = False
             Try
                 response = request.GetResponse
-                bExceptionOccurred = True
+                bGotResponse = True
             Catch
             End Try
-            If bExceptionOccurred = False Then
+            If bGotResponse = False Then
                 Threading.Thread.Sleep(200)
                 response = request.GetResponse
             End If

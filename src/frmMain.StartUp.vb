@@ -228,9 +228,8 @@ Partial Public Class frmMain
             For iIPClass = 0 To 3
                 For Each ip As System.Net.IPAddress In System.Net.Dns.GetHostEntry(sHostName).AddressList
                     '################################################################
-                    Dim iIPAddressFamilySwitch As Integer = Convert.ToInt32(ip.AddressFamily)
-                    Select Case iIPAddressFamilySwitch
-                        Case 2      'AddressFamily.InterNetwork
+                    Select Case ip.AddressFamily
+                        Case System.Net.Sockets.AddressFamily.InterNetwork
                             ' Holds the last IPv4 address seen. It is used only when no address
                             ' matches any prefix.
                             If iIPClass = 0 Then
@@ -248,7 +247,7 @@ Partial Public Class frmMain
                                     End If
                                 End If
                             End If
-                        Case 23     'AddressFamily.InterNetworkV6
+                        Case System.Net.Sockets.AddressFamily.InterNetworkV6
                     End Select
                     '################################################################
                 Next
@@ -316,10 +315,8 @@ Partial Public Class frmMain
             sPasswort = sArgsArray(6)
             iTAPI_UnitNumber = CType(sArgsArray(7), Integer)
 
-            Dim sArgs8 As String = ""
-            sArgs8 = sArgsArray(8)
             ' "XNOX" in any case disables prefix removal; every other value enables it.
-            If sArgs8.ToUpper = "XNOX" Then
+            If sArgsArray(8).ToUpper = "XNOX" Then
                 bTAPI_RemovePrefix = False
             Else
                 bTAPI_RemovePrefix = True
@@ -533,8 +530,8 @@ Partial Public Class frmMain
         Dim oServiceMonitor As New ServiceController("selnoTor TAPI")
         Try
             If bOnStartup = True Then
-                Dim icoMissingAppDataFolder As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Busy.ico"))
-                niMain.Icon = icoMissingAppDataFolder
+                Dim icoBusy As New System.Drawing.Icon(Assembly.GetExecutingAssembly().GetManifestResourceStream("selnoTor.TAPI_Status.TAPI_Busy.ico"))
+                niMain.Icon = icoBusy
                 HideBallonTip()
                 niMain.ShowBalloonTip(iBalloonTipTimeOut, "selnoTor TAPI-Status", sStatusCheckService, ToolTipIcon.Info)
                 niMain.Text = GetNotifyIconText(sStatusCheckService)

@@ -285,7 +285,7 @@ Partial Public Class frmMain
     ''' With a bound of 400 this array also has 401 entries, indexes 0 to 400, matching the per-line
     ''' call flag arrays.
     ''' </summary>
-    Private iControlIndexAdded(400) As Boolean
+    Private bControlIndexAdded(400) As Boolean
     Private iTop As Integer = -1
     Private iCtlIndex As Integer = 0
 
