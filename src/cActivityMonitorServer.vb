@@ -11,7 +11,7 @@ Public Class cActivityMonitorServer
     Private Shared iStreamRW_Index As Integer
     Private Shared sActivityMonitor_Port As String = ""
     Private Shared IPAddr As System.Net.IPAddress
-    Private Shared t As New Threading.Thread(AddressOf InitServer)
+    Private Shared thInitServer As New Threading.Thread(AddressOf InitServer)
     Private Shared thServer As Threading.Thread = Nothing
     Private Shared m_ActivityInfo As String = "|"
     Private Shared m_LastActivityText As String = "|"
@@ -26,7 +26,7 @@ Public Class cActivityMonitorServer
         End If
 
         sActivityMonitor_Port = sPort
-        t.Start()
+        thInitServer.Start()
     End Sub
 
     Shared Sub StopServer()

@@ -10,13 +10,13 @@ Public Class cConnectorServer
     Private Shared thMainFunction As Threading.Thread
     Private Shared iStreamRW_Index As Integer
     Private Shared sClient_Port As String = ""
-    Private Shared t As New Threading.Thread(AddressOf InitServer)
+    Private Shared thInitServer As New Threading.Thread(AddressOf InitServer)
     Private Shared thServer As Threading.Thread = Nothing
     Public Shared Event DialNumber_Connector(ByVal sDialNumber As String)
 
     Shared Sub StartServer(sPort As String)
         sClient_Port = sPort
-        t.Start()
+        thInitServer.Start()
     End Sub
 
     Shared Sub StopServer()

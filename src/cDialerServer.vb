@@ -9,7 +9,7 @@ Public Class cDialerServer
     Private Shared thMainFunction As Threading.Thread
     Private Shared iStreamRW_Index As Integer
     Private Shared sDialer_Port As String = ""
-    Private Shared t As New Threading.Thread(AddressOf InitServer)
+    Private Shared thInitServer As New Threading.Thread(AddressOf InitServer)
     Private Shared thServer As Threading.Thread = Nothing
     ''' <summary>
     ''' A dial request from the TAPI-Dialer; the receiver checks unit number and token.
@@ -36,7 +36,7 @@ Public Class cDialerServer
 
     Shared Sub StartServer(sPort As String)
         sDialer_Port = sPort
-        t.Start()
+        thInitServer.Start()
     End Sub
 
     Shared Sub StopServer()

@@ -19,7 +19,7 @@ Public Class cStatusServer
     ''' A Thread cannot be restarted, so StartServer may run only once per process; a second call
     ''' throws ThreadStateException.
     ''' </summary>
-    Private Shared t As New System.Threading.Thread(AddressOf InitServer)
+    Private Shared thInitServer As New System.Threading.Thread(AddressOf InitServer)
     Private Shared thServer As Thread = Nothing
     Private Shared iStreamRW_Index As Integer
     Private Shared iIndex_Status As Integer
@@ -35,7 +35,7 @@ Public Class cStatusServer
 
     Public Shared Sub StartServer(ByVal sPort As String)
         sStatus_Port = sPort
-        t.Start()
+        thInitServer.Start()
     End Sub
 
     ''' <summary>
